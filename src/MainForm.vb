@@ -158,6 +158,35 @@ Public Class MainForm
         Return CallNextHookEx(hookId, nCode, wParam, lParam)
     End Function
 
+    ' Install the low-level keyboard hook; nothing happens while one is installed
+    Private Sub InstallKeyboardHook()
+        If hookId <> IntPtr.Zero Then Return
+        Try
+            hookDelegate = New LowLevelKeyboardProc(AddressOf HookCallback)
+            hookId = SetWindowsHookEx(WH_KEYBOARD_LL, hookDelegate, GetModuleHandle(Process.GetCurrentProcess().MainModule.ModuleName), 0)
+        Catch
+        End Try
+    End Sub
+
+    Private Sub UninstallKeyboardHook()
+        If hookId = IntPtr.Zero Then Return
+        Try
+            UnhookWindowsHookEx(hookId)
+        Catch
+        End Try
+        hookId = IntPtr.Zero
+    End Sub
+
+    ' Keep the overlay in front and the focus on HiddenInput while it waits for a card
+    Private Sub FocusTimer_Tick(sender As Object, e As EventArgs)
+        If Not Me.Visible OrElse currentStudentId > 0 OrElse settingsDialogOpen Then Return
+        Try
+            If GetForegroundWindow() <> Me.Handle Then SetForegroundWindow(Me.Handle)
+        Catch
+        End Try
+        If Not HiddenInput.Focused Then HiddenInput.Focus()
+    End Sub
+
     ' New state for session and logout
     Private sessionPanel As Panel
     Private sessionNameLabel As Label
