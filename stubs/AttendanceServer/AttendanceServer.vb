@@ -15,8 +15,7 @@ End Class
 
 <DataContract()>
 Public Class AdminAccount
-    <DataMember()> Public Property username As String
-    <DataMember()> Public Property password As String
+    Inherits AdminVerifyRequest
     <DataMember()> Public Property role As String
 End Class
 

@@ -108,10 +108,14 @@ Public Class ClientFixture
         Return Ui(Function() Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) text Is Nothing OrElse f.Text = text))
     End Function
 
+    Public Function WaitForForm(Of T As Form)(Optional text As String = Nothing) As T
+        WaitUntil(Function() OpenForm(Of T)(text) IsNot Nothing, "the window " & If(text, GetType(T).Name))
+        Return OpenForm(Of T)(text)
+    End Function
+
     ' Waits for the message box with this caption and closes it
     Public Sub CloseMessageBox(caption As String)
-        WaitUntil(Function() OpenForm(Of Form)(caption) IsNot Nothing, "the message box " & caption)
-        Dim box = OpenForm(Of Form)(caption)
+        Dim box = WaitForForm(Of Form)(caption)
         Post(Sub() box.Close())
         WaitUntil(Function() box.IsDisposed OrElse Not box.Visible, "the message box to close")
     End Sub

@@ -123,8 +123,7 @@ Public Class ClientTests
         api.ScanAsync("C0FFEE01", MachineInfo.GetHostname(), MachineInfo.GetPrimaryMac()).Wait()
         Dim mini = c.Login("C0FFEE01")
         c.Raise(ClientFixture.Member(Of Label)(mini, "lblName"), "OnClick", EventArgs.Empty)
-        c.WaitUntil(Function() c.OpenForm(Of StudentDetailsForm)() IsNot Nothing, "the details window")
-        Dim details = c.OpenForm(Of StudentDetailsForm)()
+        Dim details = c.WaitForForm(Of StudentDetailsForm)()
         Dim grid = ClientFixture.Member(Of DataGridView)(details, "grid")
         Dim expected = c.Server.Sessions.Where(Function(s) s.student_id = 9).Count()
         c.WaitUntil(Function() grid.Rows.Count = expected, "the sessions")
@@ -140,18 +139,25 @@ Public Class ClientTests
         c.LogoutButton()
     End Sub
 
-    <Fact>
-    Public Sub Settings_BehindTheAdminGate_SaveANewLocationAndRegisterAgain()
+    ' F12 on the overlay opens the settings, whose admin gate comes first
+    Private Function OpenSettings() As AdminLoginForm
         c.Raise(c.Form, "OnKeyDown", New KeyEventArgs(Keys.F12))
-        c.WaitUntil(Function() c.OpenForm(Of AdminLoginForm)() IsNot Nothing, "the admin gate")
-        Dim gate = c.OpenForm(Of AdminLoginForm)()
+        Return c.WaitForForm(Of AdminLoginForm)()
+    End Function
+
+    Private Sub SignIn(gate As AdminLoginForm, user As String, password As String)
         c.Post(Sub()
-                   gate.TextUsername.Text = "admin"
-                   gate.TextPassword.Text = "admin123"
+                   gate.TextUsername.Text = user
+                   gate.TextPassword.Text = password
                    gate.BtnOK.PerformClick()
                End Sub)
-        c.WaitUntil(Function() c.OpenForm(Of SettingsForm)() IsNot Nothing, "the settings")
-        Dim dlg = c.OpenForm(Of SettingsForm)()
+    End Sub
+
+    <Fact>
+    Public Sub Settings_BehindTheAdminGate_SaveANewLocationAndRegisterAgain()
+        Dim gate = OpenSettings()
+        SignIn(gate, "admin", "admin123")
+        Dim dlg = c.WaitForForm(Of SettingsForm)()
         c.WaitUntil(Function() dlg.ComboLocation.Items.Count = 3, "the laboratories")
         Assert.Equal("Lab 1", c.Ui(Function() dlg.ComboLocation.Text))
 
@@ -168,16 +174,10 @@ Public Class ClientTests
 
     <Fact>
     Public Sub AdminGate_RefusesEmptyAndWrongCredentialsAndCancels()
-        c.Raise(c.Form, "OnKeyDown", New KeyEventArgs(Keys.F12))
-        c.WaitUntil(Function() c.OpenForm(Of AdminLoginForm)() IsNot Nothing, "the admin gate")
-        Dim gate = c.OpenForm(Of AdminLoginForm)()
+        Dim gate = OpenSettings()
         c.Post(Sub() gate.BtnOK.PerformClick())
         c.WaitUntil(Function() gate.LabelStatus.Text = "Please enter username and password.", "the empty-field message")
-        c.Post(Sub()
-                   gate.TextUsername.Text = "admin"
-                   gate.TextPassword.Text = "wrong"
-                   gate.BtnOK.PerformClick()
-               End Sub)
+        SignIn(gate, "admin", "wrong")
         c.WaitUntil(Function() gate.LabelStatus.Text = "Invalid credentials.", "the wrong-password message")
         Dim before = Requests()
         c.Post(Sub() gate.BtnCancel.PerformClick())
