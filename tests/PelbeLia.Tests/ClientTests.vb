@@ -25,8 +25,11 @@ Public Class ClientTests
 
     <Fact>
     Public Sub StopHost_AsksTheFormToCloseAndTheKioskStaysUp()
+        c.Post(Sub() c.Form.PanelInput.Visible = False)
+        Assert.False(c.Ui(Function() c.Form.PanelInput.Visible))
         Assert.True(c.Host.StopAsync().Wait(TimeSpan.FromSeconds(15)))
-        Assert.True(c.Ui(Function() Not c.Form.IsDisposed AndAlso c.Form.Visible))
+        ' The refused close shows the overlay again
+        Assert.True(c.Ui(Function() Not c.Form.IsDisposed AndAlso c.Form.Visible AndAlso c.Form.PanelInput.Visible))
     End Sub
 
     <Fact>
