@@ -375,8 +375,9 @@ Public Class MainForm
     End Sub
 
     Private Sub ShowResult(resp As ScanResponse)
-        Dim action As String = If(resp.Action, "")
-        Dim studentName As String = If(resp.student IsNot Nothing, resp.student.Name, "Unknown")
+        ' A scan the server refuses, such as an unknown card, shows as denied with the server's message
+        Dim action As String = If(resp.ok, If(resp.Action, ""), "denied")
+        Dim studentName As String = If(resp.student IsNot Nothing, resp.student.Name, If(resp.message, "Unknown"))
 
         ' A login switches to the session view unless another student holds the session
         If action.Equals("login", StringComparison.OrdinalIgnoreCase) Then
@@ -412,7 +413,7 @@ Public Class MainForm
             PanelResult.Visible = True
             PanelResult.BackColor = Color.White
             LabelStudent.Text = studentName
-            LabelAction.Text = $"{resp.action} at {NowPHT:t}"
+            LabelAction.Text = $"{action} at {NowPHT:t}"
 
             clearTimer.Stop()
             clearTimer.Start()
@@ -731,7 +732,7 @@ Public Class MainForm
 
         Try
             Dim resp As ScanResponse = Await api.ScanAsync(cleanUid, MachineInfo.GetHostname(), MachineInfo.GetPrimaryMac())
-            If resp Is Nothing OrElse Not resp.ok Then
+            If resp Is Nothing Then
                 Throw New Exception("API error")
             End If
             ShowResult(resp)

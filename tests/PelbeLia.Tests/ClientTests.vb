@@ -49,6 +49,11 @@ Public Class ClientTests
         Assert.Equal("Maria Santos", c.Ui(Function() c.Form.LabelStudent.Text))
         Assert.EndsWith("logout Maria Santos", c.Ui(Function() CStr(c.Form.ListLog.Items(0))))
         c.WaitUntil(Function() Not c.Form.PanelResult.Visible, "the result to clear", 6)
+
+        ' A card the server refuses is shown as denied, not queued as offline
+        c.Tap(c.Form.HiddenInput, "FFFF0000")
+        c.WaitUntil(Function() c.Form.LabelAction.Text.StartsWith("denied at ") AndAlso c.Form.LabelStudent.Text = "Unknown card.", "the denial")
+        Assert.Empty(New QueueStore().LoadAll())
     End Sub
 
     <Fact>
