@@ -682,7 +682,8 @@ Public Class MainForm
 
         flushTimer = New System.Timers.Timer(10000)
         AddHandler flushTimer.Elapsed, Async Sub(s, args) Await FlushQueueAsync()
-        flushTimer.AutoReset = True
+        ' One flush at a time: FlushQueueAsync starts the timer again when it is done
+        flushTimer.AutoReset = False
         flushTimer.Enabled = True
 
         clearTimer = New System.Timers.Timer(3000)
@@ -714,6 +715,8 @@ Public Class MainForm
             End If
         Catch ex As Exception
             MessageBox.Show("Flush queue error: " & ex.ToString(), "API Error")
+        Finally
+            flushTimer.Start()
         End Try
     End Function
 

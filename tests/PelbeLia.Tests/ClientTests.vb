@@ -1,4 +1,6 @@
+Imports System.Net
 Imports System.Net.Http
+Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
@@ -79,6 +81,24 @@ Public Class ClientTests
         For Each uid In {"55667788", "99AABBCC"}
             Assert.Equal("logout", c.Api().ScanAsync(uid, "LAB-PC-02", "").Result.action)
         Next
+
+        ' A server that takes the connection but doesn't answer holds one flush; no other starts meanwhile
+        c.Server.Stop()
+        c.Tap(c.Form.HiddenInput, "FFFF0000")
+        c.CloseMessageBox("API Error")
+        Dim silent As New TcpListener(IPAddress.Loopback, c.Port)
+        silent.Start()
+        Try
+            c.WaitUntil(Function() silent.Pending(), "a flush to connect", 15)
+            Dim held = silent.AcceptSocket()
+            Thread.Sleep(11000)
+            Assert.False(silent.Pending())
+            held.Close()
+        Finally
+            silent.Stop()
+            c.Server.Start(c.Port)
+        End Try
+        c.WaitUntil(Function() IO.File.ReadAllText(IO.Path.Combine(c.ConfigDir, "queue.json")) = "[]", "the flush", 25)
     End Sub
 
     <Fact>
