@@ -38,9 +38,13 @@ Public Class FormHostWorker
                                 ' Controls may only be touched on the thread that created them, so
                                 ' Close is marshalled to the form thread; Invoke waits until it
                                 ' has run.
-                                _mainForm.Invoke(Sub()
-                                                     _mainForm.Close()
-                                                 End Sub)
+                                Try
+                                    _mainForm.Invoke(Sub()
+                                                         _mainForm.Close()
+                                                     End Sub)
+                                Catch ex As InvalidOperationException
+                                    ' The form closed by itself meanwhile and its handle is gone
+                                End Try
                             End If
                             _logger.LogInformation("CL-SAMS Client Service stopped")
                         End Sub, stoppingToken)
@@ -51,9 +55,11 @@ Public Class FormHostWorker
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
 
-            ' Assigned on the form thread; a stop that arrives before this sees Nothing and skips
-            ' closing.
-            _mainForm = New MainForm()
+            ' Assigned on the form thread once its handle exists, so a stop can Invoke on it; a
+            ' stop that arrives before this sees Nothing and skips closing.
+            Dim form As New MainForm()
+            Dim handle As IntPtr = form.Handle
+            _mainForm = form
             _logger.LogInformation("MainForm created, starting application loop")
             Application.Run(_mainForm)
             _logger.LogInformation("Application loop exited")
@@ -65,7 +71,8 @@ Public Class FormHostWorker
 
     Public Overrides Sub Dispose()
         If _mainForm IsNot Nothing AndAlso Not _mainForm.IsDisposed Then
-            _mainForm.Dispose()
+            ' Disposed on the form thread, which made it and may still run its message loop
+            _mainForm.Invoke(Sub() _mainForm.Dispose())
         End If
         MyBase.Dispose()
     End Sub
