@@ -161,15 +161,15 @@ Public Class AppSettings
     ''' service account's profile, not the signed-in user's.
     ''' </summary>
     Public Shared Function GetConfigPath() As String
-        ' approot/set local ApplicationData folder
+        ' The PelbeLia folder under ApplicationData
         Dim folder = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "PelbeLia")
 
-        ' create if not exists
+        ' Create it if it does not exist
         If Not IO.Directory.Exists(folder) Then
             IO.Directory.CreateDirectory(folder)
         End If
 
-        ' get set file in that folder
+        ' The settings file in that folder
         Return IO.Path.Combine(folder, "appsettings.json")
     End Function
 
@@ -185,8 +185,7 @@ Public Class AppSettings
         Try
             Using fs = IO.File.OpenRead(configPath)
                 Dim dcser As New System.Runtime.Serialization.Json.DataContractJsonSerializer(GetType(AppSettings))
-                Dim settings = CType(dcser.ReadObject(fs), AppSettings)
-                Return settings
+                Return CType(dcser.ReadObject(fs), AppSettings)
             End Using
         Catch ex As Exception
             ' The dialog blocks until dismissed, then the exception is rethrown, so an unreadable
