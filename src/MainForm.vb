@@ -71,10 +71,10 @@ Public Class MainForm
             ' Use Singapore Standard Time (UTC+8)
             Dim manilaTimeZone = TimeZoneInfo.FindSystemTimeZoneById("Singapore Standard Time")
             Dim manilaTime = TimeZoneInfo.ConvertTimeFromUtc(Date.UtcNow, manilaTimeZone)
-            Return CDate(manilaTime)
+            Return manilaTime
         Catch
             ' Fallback to local time if timezone not found
-            Return CDate(Date.Now)
+            Return Date.Now
         End Try
     End Function
 
