@@ -187,7 +187,7 @@ Public Class MainForm
         If Not HiddenInput.Focused Then HiddenInput.Focus()
     End Sub
 
-    ' New state for session and logout
+    ' Session state and logout
     Private sessionPanel As Panel
     Private sessionNameLabel As Label
     Private sessionNoLabel As Label
@@ -207,7 +207,7 @@ Public Class MainForm
     Private Sub LoadBackgroundGif()
         Try
             Dim exeDir As String = AppDomain.CurrentDomain.BaseDirectory
-            ' Prefer ApplicationData for user-updated backgrounds
+            ' ApplicationData folder for user-updated backgrounds
             Dim appDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
             Dim lordazaDataFolder As String = System.IO.Path.Combine(appDataFolder, "PelbeLia")
 
