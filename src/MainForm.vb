@@ -376,8 +376,8 @@ Public Class MainForm
 
     Private Sub ShowResult(resp As ScanResponse)
         ' A scan the server refuses, such as an unknown card, shows as denied with the server's message
-        Dim action As String = If(resp.ok, If(resp.Action, ""), "denied")
-        Dim studentName As String = If(resp.student IsNot Nothing, resp.student.Name, If(resp.message, "Unknown"))
+        Dim action As String = If(resp.ok, If(resp.action, ""), "denied")
+        Dim studentName As String = If(resp.student IsNot Nothing, resp.student.name, If(resp.message, "Unknown"))
 
         ' A login switches to the session view unless another student holds the session
         If action.Equals("login", StringComparison.OrdinalIgnoreCase) Then
@@ -385,7 +385,7 @@ Public Class MainForm
             ' Check if already logged in - must differentiate between same student vs different student
             If currentStudentId > 0 Then
                 ' Get incoming student ID from response
-                Dim incomingId As Integer = If(resp IsNot Nothing AndAlso resp.student IsNot Nothing, resp.student.Id, 0)
+                Dim incomingId As Integer = If(resp IsNot Nothing AndAlso resp.student IsNot Nothing, resp.student.id, 0)
 
                 ' If a DIFFERENT student scans -> deny the login and show denial screen
                 If incomingId <> currentStudentId Then
