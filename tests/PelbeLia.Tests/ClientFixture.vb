@@ -113,11 +113,12 @@ Public Class ClientFixture
         Return OpenForm(Of T)(text)
     End Function
 
-    ' Waits for the message box with this caption and closes it
+    ' Waits for the message box with this caption and closes it; ShowDialog destroys the box's handle
+    ' once its modal loop has ended, so the code behind the box has gone on before the next tap
     Public Sub CloseMessageBox(caption As String)
         Dim box = WaitForForm(Of Form)(caption)
         Post(Sub() box.Close())
-        WaitUntil(Function() box.IsDisposed OrElse Not box.Visible, "the message box to close")
+        WaitUntil(Function() box.IsDisposed OrElse Not box.IsHandleCreated, "the message box to close")
     End Sub
 
     Public ReadOnly Property Mini As MiniForm

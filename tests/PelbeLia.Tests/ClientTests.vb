@@ -98,7 +98,9 @@ Public Class ClientTests
             silent.Stop()
             c.Server.Start(c.Port)
         End Try
-        c.WaitUntil(Function() IO.File.ReadAllText(IO.Path.Combine(c.ConfigDir, "queue.json")) = "[]", "the flush", 25)
+        ' Watched in the log, not in queue.json: opening the file while a flush writes it makes that flush fail
+        c.WaitUntil(Function() CStr(c.Form.ListLog.Items(0)) = "Flushed 1 queued scans", "the flush", 25)
+        Assert.Empty(queue.LoadAll())
     End Sub
 
     <Fact>
@@ -129,7 +131,7 @@ Public Class ClientTests
         Finally
             c.Server.Start(c.Port)
         End Try
-        c.WaitUntil(Function() New QueueStore().LoadAll().Count = 0, "the flush", 15)
+        c.WaitUntil(Function() CStr(c.Form.ListLog.Items(0)) = "Flushed 1 queued scans", "the flush", 15)
         Assert.DoesNotContain(c.Server.Sessions, Function(s) s.student_id = 7 AndAlso s.logout_at Is Nothing)
     End Sub
 
